@@ -1,11 +1,6 @@
 Public Class MainWindowTests
     Private Const Pause As String = "⏸ Pausa"
 
-    Private Shared Sub Enter(window As MainWindow, kind As String, text As String)
-        Answer(Fill(text, "Carica dati"), CloseIt)
-        Click(window, kind)
-    End Sub
-
     Private Shared Sub Measure(window As MainWindow, button As String)
         Click(window, button)
         WaitFor(Function() Find(window, "Ordina e misura").Enabled AndAlso Find(window, "Confronta 6 algoritmi").Enabled, 60)
@@ -72,14 +67,12 @@ Public Class MainWindowTests
     <Fact>
     Public Sub VectorEntryLoadsNumbersAndRefusesAWrongToken()
         Using window = Open()
-            Dim titles = Answer(Fill("3 1.5;2" & vbLf & "5", "Carica dati"), CloseIt)
-            Click(window, "Inserisci vettore")
+            Dim titles = Press(window, "Inserisci vettore", Fill("3 1.5;2" & vbLf & "5", "Carica dati"), CloseIt)
             Assert.Equal({"Inserisci vettore", "Anteprima dati Excel"}, titles)
             Assert.Equal({3000, 1500, 2000, 5000}, Chart(window).Frame.Values)
             Assert.True(Chart(window).ValuesFromExcel)
             Assert.Contains("Vettore manuale (1 × 4)", Screen(window))
-            titles = Answer(Fill("3 x 1", "Carica dati"), CloseIt)
-            Click(window, "Inserisci vettore")
+            titles = Press(window, "Inserisci vettore", Fill("3 x 1", "Carica dati"), CloseIt)
             Assert.Equal({"Inserisci vettore", "Dati non validi"}, titles)
             Assert.Equal({3000, 1500, 2000, 5000}, Chart(window).Frame.Values)
         End Using
@@ -88,11 +81,10 @@ Public Class MainWindowTests
     <Fact>
     Public Sub MatrixEntryNeedsRowsOfOneLength()
         Using window = Open()
-            Enter(window, "Inserisci matrice", "1 2 3" & vbLf & "4 5 6")
+            Press(window, "Inserisci matrice", Fill("1 2 3" & vbLf & "4 5 6", "Carica dati"), CloseIt)
             Assert.Contains("Matrice manuale (2 × 3)", Screen(window))
             Assert.Equal({1000, 2000, 3000, 4000, 5000, 6000}, Chart(window).Frame.Values)
-            Dim titles = Answer(Fill("1 2" & vbLf & "3", "Carica dati"), CloseIt)
-            Click(window, "Inserisci matrice")
+            Dim titles = Press(window, "Inserisci matrice", Fill("1 2" & vbLf & "3", "Carica dati"), CloseIt)
             Assert.Equal({"Inserisci matrice", "Dati non validi"}, titles)
             Assert.Equal(6, Chart(window).Frame.Values.Length)
         End Using
@@ -102,15 +94,13 @@ Public Class MainWindowTests
     Public Sub ExcelImportLoadsTheFirstSheetAndNamesABadFile()
         Using window = Open()
             Dim path = ExcelNumericDataTests.WriteXlsx("<row r=""1""><c r=""A1""><v>4</v></c><c r=""B1"" t=""s""><v>1</v></c></row>")
-            Dim titles = Answer(Fill(path, "Open"), CloseIt)
-            Click(window, "Importa Excel .xlsx")
+            Dim titles = Press(window, "Importa Excel .xlsx", Fill(path, "Open"), CloseIt)
             Assert.Equal({"Carica dati numerici da Excel", "Anteprima dati Excel"}, titles)
             Assert.Contains(IO.Path.GetFileName(path) & " (1 × 2)", Screen(window))
             Assert.Equal({4000, 2500}, Chart(window).Frame.Values)
             Dim bad = IO.Path.ChangeExtension(IO.Path.GetTempFileName(), ".xlsx")
             File.WriteAllText(bad, "non è un file Excel")
-            titles = Answer(Fill(bad, "Open"), CloseIt)
-            Click(window, "Importa Excel .xlsx")
+            titles = Press(window, "Importa Excel .xlsx", Fill(bad, "Open"), CloseIt)
             Assert.Equal({"Carica dati numerici da Excel", "Importazione"}, titles)
             Assert.Equal({4000, 2500}, Chart(window).Frame.Values)
         End Using
@@ -119,16 +109,14 @@ Public Class MainWindowTests
     <Fact>
     Public Sub PreviewShowsAtMostOneHundredColumns()
         Using window = Open()
-            Dim titles = Answer(CloseIt)
-            Click(window, "Anteprima dati")
+            Dim titles = Press(window, "Anteprima dati", CloseIt)
             Assert.Equal({"Anteprima"}, titles)
-            Enter(window, "Inserisci vettore", String.Join(" ", Enumerable.Range(1, 150)))
+            Press(window, "Inserisci vettore", Fill(String.Join(" ", Enumerable.Range(1, 150)), "Carica dati"), CloseIt)
             Dim grid As DataGridView = Nothing
-            titles = Answer(Sub(form)
-                                grid = All(form).OfType(Of DataGridView)().Single()
-                                form.Close()
-                            End Sub)
-            Click(window, "Anteprima dati")
+            titles = Press(window, "Anteprima dati", Sub(form)
+                                                         grid = All(form).OfType(Of DataGridView)().Single()
+                                                         form.Close()
+                                                     End Sub)
             Assert.Equal({"Anteprima dati Excel (anteprima max 500 righe x 100 colonne)"}, titles)
             Assert.Equal(100, grid.ColumnCount)
             Assert.Equal(1, grid.RowCount)
@@ -139,16 +127,14 @@ Public Class MainWindowTests
     <Fact>
     Public Sub SortingChoiceTakesARowAColumnOrAll()
         Using window = Open()
-            Dim titles = Answer(Fill("1 3000000", "Carica dati"), CloseIt, CloseIt)
-            Click(window, "Inserisci vettore")
+            Dim titles = Press(window, "Inserisci vettore", Fill("1 3000000", "Carica dati"), CloseIt, CloseIt)
             Assert.Equal({"Inserisci vettore", "Valori non supportati", "Anteprima dati Excel"}, titles)
             Dim rows = Enumerable.Range(0, 3).Select(Function(r) String.Join(" ", Enumerable.Range(r * 67 + 1, 67)))
-            titles = Answer(Fill(String.Join(vbLf, rows), "Carica dati"), CloseIt, CloseIt)
-            Click(window, "Inserisci matrice")
+            titles = Press(window, "Inserisci matrice", Fill(String.Join(vbLf, rows), "Carica dati"), CloseIt, CloseIt)
             Assert.Equal({"Inserisci matrice", "Modalità prestazioni", "Anteprima dati Excel"}, titles)
             Assert.True(CType(Find(window, "Modalità prestazioni (fino a 100.000)"), CheckBox).Checked)
             Assert.Equal(201000, Chart(window).Frame.Values.Last())
-            Enter(window, "Inserisci matrice", "1 2 3" & vbLf & "4 5 6" & vbLf & "7 8 9.5")
+            Press(window, "Inserisci matrice", Fill("1 2 3" & vbLf & "4 5 6" & vbLf & "7 8 9.5", "Carica dati"), CloseIt)
             Beside(Of ComboBox)(window, "Ordinamento:").SelectedIndex = 2
             Beside(Of NumericUpDown)(window, "N. riga/colonna:").Value = 2
             Assert.Equal({2000, 5000, 8000}, Chart(window).Frame.Values)
@@ -166,8 +152,7 @@ Public Class MainWindowTests
             Dim ready = Chart(window).Frame
             Click(window, "Un passo")
             Assert.Same(ready, Chart(window).Frame)
-            Dim titles = Answer(CloseIt)
-            Click(window, "▶ Avvia")
+            Dim titles = Press(window, "▶ Avvia", CloseIt)
             Assert.Equal({"Modalità prestazioni"}, titles)
             Assert.DoesNotContain(Pause, Screen(window))
         End Using
@@ -216,13 +201,11 @@ Public Class MainWindowTests
     <Fact>
     Public Sub ExportWritesTheResultsAsCsv()
         Using window = Open()
-            Dim titles = Answer(CloseIt)
-            Click(window, "Esporta risultati CSV")
+            Dim titles = Press(window, "Esporta risultati CSV", CloseIt)
             Assert.Equal({"Esportazione"}, titles)
             Measure(window, "Ordina e misura")
             Dim path = IO.Path.Combine(IO.Path.GetTempPath(), Guid.NewGuid().ToString("N") & ".csv")
-            titles = Answer(Fill(path, "Save"), CloseIt)
-            Click(window, "Esporta risultati CSV")
+            titles = Press(window, "Esporta risultati CSV", Fill(path, "Save"), CloseIt)
             Assert.Equal("CSV", titles.Last())
             Assert.Equal({&HEF, &HBB, &HBF}, File.ReadAllBytes(path).Take(3).Select(Function(b) CInt(b)))
             Dim lines = File.ReadAllLines(path)

@@ -80,6 +80,15 @@ Friend Module Ui
     End Function
 
     ''' <summary>
+    ''' Clicks a button and answers the modal windows that it opens; gives back their titles.
+    ''' </summary>
+    Friend Function Press(root As Control, button As String, ParamArray answers As Action(Of Form)()) As List(Of String)
+        Dim titles = Answer(answers)
+        Click(root, button)
+        Return titles
+    End Function
+
+    ''' <summary>
     ''' Types into the dialog's text box, or its file name box, and presses its button.
     ''' </summary>
     Friend Function Fill(text As String, button As String) As Action(Of Form)
