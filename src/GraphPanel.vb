@@ -48,9 +48,9 @@ Public Class GraphPanel
             Dim h = CSng(((CDbl(value) - CDbl(min) + range * 0.04) / (range * 1.04)) * (r.Height - 12.0F))
             ' A 3 px gap appears only when each bar shows one value.
             Dim z = New RectangleF(r.Left + x * [step] + 1, r.Bottom - h, Math.Max(1, [step] * step2 - If(step2 = 1, 3, 0)), h)
-            ' Completed turns every bar green, hiding highlights. First or Second set to -1
-            ' matches no bar.
-            Dim s = If(Completed, Color.FromArgb(48, 188, 135), If(x = Frame.First OrElse x = Frame.Second, Color.FromArgb(239, 185, 73), Color.FromArgb(61, 133, 213)))
+            ' Completed turns every bar green, hiding highlights. A bar is highlighted when First
+            ' or Second falls in its group; -1 matches no bar.
+            Dim s = If(Completed, Color.FromArgb(48, 188, 135), If((Frame.First >= x AndAlso Frame.First < x + step2) OrElse (Frame.Second >= x AndAlso Frame.Second < x + step2), Color.FromArgb(239, 185, 73), Color.FromArgb(61, 133, 213)))
             Using brush = New SolidBrush(s)
                 e.Graphics.FillRectangle(brush, z)
             End Using

@@ -65,6 +65,17 @@ Public Class MainWindowTests
     End Sub
 
     <Fact>
+    Public Sub GroupedBarsShowTheComparedPair()
+        ' 200 values over 100 px make 1 px bars of two values each; 1 and 3 start no group.
+        Using panel As New GraphPanel() With {.Size = New Drawing.Size(144, 300), .Frame = New SortFrame(Enumerable.Range(0, 200).Reverse().ToArray(), 1, 3, 1, 0, "")}
+            Dim image As New Drawing.Bitmap(144, 300)
+            panel.DrawToBitmap(image, New Drawing.Rectangle(0, 0, 144, 300))
+            Dim colors = {23, 24, 25}.Select(Function(x) image.GetPixel(x, 262).ToArgb())
+            Assert.Equal({Drawing.Color.FromArgb(239, 185, 73).ToArgb(), Drawing.Color.FromArgb(239, 185, 73).ToArgb(), Drawing.Color.FromArgb(61, 133, 213).ToArgb()}, colors)
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub VectorEntryLoadsNumbersAndRefusesAWrongToken()
         Using window = Open()
             Dim titles = Press(window, "Inserisci vettore", Fill("3 1.5;2" & vbLf & "5", "Carica dati"), CloseIt)
