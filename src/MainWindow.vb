@@ -47,6 +47,7 @@ Public Class MainWindow
     Private ReadOnly benchmarkResults As New List(Of BenchmarkResult)()
     Private cancellation As System.Threading.CancellationTokenSource
     Private runningBenchmark As Boolean = False
+    Private rebuildAfterBenchmark As Boolean = False
     Private isPlaying As Boolean = False
     Private splash As SplashWindow
     Private ReadOnly navy As Color = Color.FromArgb(15, 34, 57)
@@ -368,11 +369,13 @@ Public Class MainWindow
         Next
         form.Controls.Add(grid)
         If imported.RowCount > 500 OrElse imported.ColumnCount > 100 Then form.Text &= " (anteprima max 500 righe x 100 colonne)"
-        form.ShowDialog(Me)
+        form.ShowDialog(Me) : form.Dispose()
     End Sub
 
     Private Sub ResetFrames()
-        ' During a benchmark the chart shows benchmark results, so rebuilding frames is skipped.
+        ' During a benchmark the chart shows benchmark results, so rebuilding frames waits until
+        ' the run ends.
+        If runningBenchmark Then rebuildAfterBenchmark = True
         If source.Length = 0 OrElse algorithmBox.SelectedItem Is Nothing OrElse runningBenchmark Then Return
         StopPlay()
         ' Above 200 elements, or in performance mode, no frames are stored. frames is cleared, so
@@ -487,6 +490,7 @@ Public Class MainWindow
         Finally
             ' cancellation is reset to Nothing so a cancel click after the run has no effect.
             cancellation.Dispose() : cancellation = Nothing : runningBenchmark = False
+            If rebuildAfterBenchmark Then rebuildAfterBenchmark = False : ResetFrames()
             benchmarkButton.Enabled = True : compareButton.Enabled = True
         End Try
     End Function

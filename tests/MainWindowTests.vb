@@ -123,15 +123,14 @@ Public Class MainWindowTests
             Dim titles = Press(window, "Anteprima dati", CloseIt)
             Assert.Equal({"Anteprima"}, titles)
             Press(window, "Inserisci vettore", Fill(String.Join(" ", Enumerable.Range(1, 150)), "Carica dati"), CloseIt)
-            Dim grid As DataGridView = Nothing
+            Dim shown As Object() = Nothing
             titles = Press(window, "Anteprima dati", Sub(form)
-                                                         grid = All(form).OfType(Of DataGridView)().Single()
+                                                         Dim grid = All(form).OfType(Of DataGridView)().Single()
+                                                         shown = {grid.ColumnCount, grid.RowCount, grid.Rows(0).Cells(99).Value}
                                                          form.Close()
                                                      End Sub)
             Assert.Equal({"Anteprima dati Excel (anteprima max 500 righe x 100 colonne)"}, titles)
-            Assert.Equal(100, grid.ColumnCount)
-            Assert.Equal(1, grid.RowCount)
-            Assert.Equal("100", grid.Rows(0).Cells(99).Value)
+            Assert.Equal(New Object() {100, 1, "100"}, shown)
         End Using
     End Sub
 
