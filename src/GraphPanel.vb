@@ -37,22 +37,22 @@ Public Class GraphPanel
         Dim [step] = r.Width / c
         ' With more values than pixels, values are grouped per bar. For example, 5000 values over
         ' 1000 px give groups of 5, each drawn as its maximum.
-        Dim step2 = Math.Max(1, CInt(Math.Ceiling(c / Math.Max(1.0R, r.Width))))
-        For x = 0 To c - 1 Step step2
+        Dim groupSize = Math.Max(1, CInt(Math.Ceiling(c / Math.Max(1.0R, r.Width))))
+        For x = 0 To c - 1 Step groupSize
             Dim value = a(x)
-            For y = x + 1 To Math.Min(c - 1, x + step2 - 1)
+            For y = x + 1 To Math.Min(c - 1, x + groupSize - 1)
                 If a(y) > value Then value = a(y)
             Next
             ' Adds 4% of the range so the minimum still shows a bar of 0.04/1.04, about 3.8% of
             ' the height.
             Dim h = CSng(((CDbl(value) - CDbl(min) + range * 0.04) / (range * 1.04)) * (r.Height - 12.0F))
             ' A 3 px gap appears only when each bar shows one value.
-            Dim z = New RectangleF(r.Left + x * [step] + 1, r.Bottom - h, Math.Max(1, [step] * step2 - If(step2 = 1, 3, 0)), h)
+            Dim bar = New RectangleF(r.Left + x * [step] + 1, r.Bottom - h, Math.Max(1, [step] * groupSize - If(groupSize = 1, 3, 0)), h)
             ' Completed turns every bar green, hiding highlights. A bar is highlighted when First
             ' or Second falls in its group; -1 matches no bar.
-            Dim s = If(Completed, Color.FromArgb(48, 188, 135), If((Frame.First >= x AndAlso Frame.First < x + step2) OrElse (Frame.Second >= x AndAlso Frame.Second < x + step2), Color.FromArgb(239, 185, 73), Color.FromArgb(61, 133, 213)))
-            Using brush = New SolidBrush(s)
-                e.Graphics.FillRectangle(brush, z)
+            Dim barColor = If(Completed, Color.FromArgb(48, 188, 135), If((Frame.First >= x AndAlso Frame.First < x + groupSize) OrElse (Frame.Second >= x AndAlso Frame.Second < x + groupSize), Color.FromArgb(239, 185, 73), Color.FromArgb(61, 133, 213)))
+            Using brush = New SolidBrush(barColor)
+                e.Graphics.FillRectangle(brush, bar)
             End Using
             ' Labels only fit with at most 24 bars, each at least 20 px wide.
             If c <= 24 AndAlso [step] >= 20.0F Then
